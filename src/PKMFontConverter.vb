@@ -1,11 +1,23 @@
 Imports System.Collections.Generic
+''' <summary>
+''' Converts Western Character Code to the standard font used by Pokemon Generation 4
+''' </summary>
 Partial Public Class PKMFontConverter
     ''' <summary>
     ''' Both tables are Shared, so every instance reads the same lookups.
     ''' </summary>
+    ''' <value>
+    ''' PKM Raw {Key} = Unicode {Value}
+    ''' </value>
     Shared mPKMFontConverter As New Dictionary(Of Int32, Int32)
+    ''' <summary>
+    ''' This is the reverse of mPKMFontConverter: Unicode {Key} = PKM raw {Value}.
+    ''' </summary>
     Shared mRevPKMFont As New Dictionary(Of Int32, Int32)
 
+    ''' <summary>
+    ''' Converts Unicode value to a PokemonCharCode
+    ''' </summary>
     Public Function UnicodeToPKM(ByVal _Unicode As Int32) As Int32
 
         Dim REsult As Int32
@@ -13,9 +25,13 @@ Partial Public Class PKMFontConverter
         mRevPKMFont.TryGetValue(_Unicode, REsult)
         Return REsult
     End Function
+    ''' <summary>
+    ''' Converts PokemonCharCode to the Unicode Value
+    ''' </summary>
     Public Function PKMToUnicode(ByVal _PKM As Int32) As Int32
 
         Dim REsult As Int32
+        ' An unknown character code likewise returns 0.
         mPKMFontConverter.TryGetValue(_PKM, REsult)
         Return REsult
     End Function

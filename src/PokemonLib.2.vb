@@ -460,39 +460,4 @@ Partial Public Class PokemonLib
             End Try
         End Sub
     End Structure
-    ''' <summary>
-    ''' Converts Western Character Code to the standard font used by Pokemon Generation 4
-    ''' </summary>
-    Partial Private Class PKMFontConverter
-        ''' <value>
-        ''' PKM Raw {Key} = Unicode {Value}
-        ''' </value>
-        Private Shared mPKMFontConverter As New Dictionary(Of Integer, Integer)
-        ''' <summary>
-        ''' This is the reverse of mPKMFontConverter: Unicode {Key} = PKM raw {Value}.
-        ''' </summary>
-        Private Shared mRevPKMFont As New Dictionary(Of Integer, Integer)
-        ''' <summary>
-        ''' Converts Unicode value to a PokemonCharCode
-        ''' </summary>
-        Public Function UnicodeToPKM(ByVal _Unicode As Integer) As Integer
-            Dim _RetVal As Integer
-            ' TryGetValue leaves _RetVal at 0 when the key is missing, so unmapped characters
-            ' become 0.
-            mRevPKMFont.TryGetValue(_Unicode, _RetVal)
-            Return _RetVal
-        End Function
-        ''' <summary>
-        ''' Converts PokemonCharCode to the Unicode Value
-        ''' </summary>
-        Public Function PKMToUnicode(ByVal _PKM As Integer) As Integer
-            Dim _RetVal As Integer
-            ' An unknown character code likewise returns 0.
-            mPKMFontConverter.TryGetValue(_PKM, _RetVal)
-            Return _RetVal
-        End Function
-        Public Sub New()
-            DictionaryInitialize()
-        End Sub
-    End Class
 End Class

@@ -1,14 +1,6 @@
 Partial Public Class PokemonLib
     Partial Public Structure SaveFile
         ''' <summary>
-        ''' Declaration order is the file layout: first general block, first storage block, then the
-        ''' second copy of each.
-        ''' </summary>
-        Private General1 As mGeneralBlock
-        Private Storage1 As mStorageBlock
-        Private General2 As mGeneralBlock
-        Private Storage2 As mStorageBlock
-        ''' <summary>
         ''' These are Shared, so they are not part of the marshalled layout and are common to every
         ''' SaveFile value. Only one save is current at a time.
         ''' </summary>

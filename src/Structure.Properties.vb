@@ -152,4 +152,55 @@ Partial Public Class PokemonLib
         End Sub
     End Structure
 
+    Public Enum Genders
+        Male = 0
+        Female = 1
+        Genderless = 2
+    End Enum
+
+    ''' <summary>
+    ''' The 25 natures in the game's order; a Pokemon's nature is its PID Mod 25.
+    ''' </summary>
+    Public Enum Natures
+        Hardy
+        Lonely
+        Brave
+        Adamant
+        Naughty
+        Bold
+        Docile
+        Relaxed
+        Impish
+        Lax
+        Timid
+        Hasty
+        Serious
+        Jolly
+        Naive
+        Modest
+        Mild
+        Quiet
+        Bashful
+        Rash
+        Calm
+        Gentle
+        Sassy
+        Careful
+        Quirky
+    End Enum
+
+    Public Structure mMoves
+        Public Name As String
+        Public CurrentPP As Byte
+    End Structure
+
+    Public Structure mIVs
+        Public HP, Attack, Defense, Speed, SpAttack, SpDefense As Byte
+    End Structure
+
+    Public Structure mBattleStats
+        Public Level As Byte
+        Public CurrentHP, MaxHP, Attack, Defense, Speed, SpAttack, SpDefense As UShort
+    End Structure
+
 End Class

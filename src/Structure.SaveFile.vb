@@ -4,11 +4,19 @@ Partial Public Class PokemonLib
 
     <Serializable()> _
     Partial Public Structure SaveFile
+        ''' <summary>
+        ''' Declaration order is the file layout: each half holds a general block, a storage block,
+        ''' padding, the Hall of Fame block and padding; the second half holds the other copy of each.
+        ''' </summary>
+        Private General1 As mGeneralBlock
+        Private Storage1 As mStorageBlock
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=7456)> _
         Public Padding1 As Byte()
         Private HallOfFame1 As mHallOfFameBlock
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=120128)> _
         Public Padding2 As Byte()
+        Private General2 As mGeneralBlock
+        Private Storage2 As mStorageBlock
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=7456)> _
         Public Padding3 As Byte()
         Private HallOfFame2 As mHallOfFameBlock
@@ -16,7 +24,7 @@ Partial Public Class PokemonLib
         Public Padding4 As Byte()
 
         <NonSerialized()> _
-        Private seeds() As Integer
+        Private Shared seeds() As Integer
 
         ''' <summary>
         ''' Fills the 256-entry table for an MSB-first CRC-16 with polynomial 0x1021 (4129).
