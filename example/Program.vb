@@ -10,6 +10,12 @@ Module Program
             If Pkm.Species.ID = 0 Then Continue For
             Console.WriteLine("{0} ({1}), level {2}, {3}, holds {4}", Pkm.Nickname, Pkm.Species.Name, Pkm.Level, Pkm.Nature.Name, Pkm.Item.Name)
             Console.WriteLine("  moves: " & String.Join(", ", Pkm.Moves.Select(Function(m) m.Name)))
+            With Pkm.IVs
+                Console.WriteLine("  IVs: HP {0}, Atk {1}, Def {2}, Spe {3}, SpA {4}, SpD {5}", .HP, .Attack, .Defense, .Speed, .SpAttack, .SpDefense)
+            End With
+            With Pkm.BattleStats
+                Console.WriteLine("  stats: level {0}, HP {1}/{2}, Atk {3}, Def {4}, Spe {5}, SpA {6}, SpD {7}", .Level, .CurrentHP, .MaxHP, .Attack, .Defense, .Speed, .SpAttack, .SpDefense)
+            End With
         Next
         Dim SignatureFile As String = IO.Path.ChangeExtension(args(0), ".signature.png")
         Save.Signature.Save(SignatureFile, Drawing.Imaging.ImageFormat.Png)

@@ -3,7 +3,8 @@ Partial Public Class PokemonLib
     ''' <summary>
     ''' XOR with the same keystream undoes itself, so this routine both scrambles and unscrambles.
     ''' The seed is the 16-bit checksum at offset 6. Words at offsets 8–135 (64 words) each take the
-    ''' high 16 bits of one NextNum value. Data is changed in place and returned.
+    ''' high 16 bits of one NextNum value; in a 236-byte party Pokemon the words from offset 136 on
+    ''' do the same with the seed starting again at the PID. Data is changed in place and returned.
     ''' </summary>
     Private Shared Function Decrypt_Data(ByVal Data As Byte()) As Byte()
         Dim Checksum As UInt32 = BitConverter.ToUInt16(Data, 6)
@@ -11,7 +12,8 @@ Partial Public Class PokemonLib
         PRNG.Seed = Checksum
         Dim Decrypted, Encrypted As UInt16
         ' The checksum bytes at 6–7 are outside this range, so they stay readable as the seed.
-        For i As Integer = 8 To 135 Step 2
+        For i As Integer = 8 To Data.Length - 1 Step 2
+            If i = 136 Then PRNG.Seed = BitConverter.ToUInt32(Data, 0)
             Encrypted = BitConverter.ToUInt16(Data, i)
             Decrypted = CUShort(Encrypted Xor (PRNG.NextNum() >> 16))
             Data(i + 1) = CByte(Decrypted >> 8)

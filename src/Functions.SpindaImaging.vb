@@ -41,7 +41,7 @@ Partial Public Class PokemonLib
 #End Region
 
 #Region "Spinda Imaging Functions"
-    Private Function RenderSpindaSprite(ByVal BlankSprite As Bitmap, _
+    Public Function RenderSpindaSprite(ByVal BlankSprite As Bitmap, _
                                 ByVal Spot1 As Bitmap, ByVal Spot2 As Bitmap, _
                                 ByVal Spot3 As Bitmap, ByVal Spot4 As Bitmap, _
                                 ByVal PID As UInt32, Optional ByVal Shiny As Boolean = False) As Image

@@ -323,7 +323,7 @@ Partial Public Class PokemonLib
         Private mLevel As Byte
         Private Capsule As Byte
         Private mCurHP, mMaxHP As UShort
-        Private mAtk, mDef, mSpAtk, mSpDef, mSpd As UShort
+        Private mAtk, mDef, mSpd, mSpAtk, mSpDef As UShort
         <MarshalAs(UnmanagedType.ByValArray, sizeconst:=80)> Private UnknownS() As Byte
 #End Region
         Public ReadOnly Property Nickname() As String
@@ -434,7 +434,16 @@ Partial Public Class PokemonLib
                 Dim IVBits As New BitArray(BitConverter.GetBytes(mIVsAndEtc))
                 Dim newIVs As New mIVs
                 For i = 2 To 7
-
+                    ' IV number i - 2 is bits 5 * (i - 2) to 5 * (i - 2) + 4, HP first.
+                    Dim IV As Byte = (mIVsAndEtc >> (5 * (i - 2))) And 31
+                    Select Case i
+                        Case 2 : newIVs.HP = IV
+                        Case 3 : newIVs.Attack = IV
+                        Case 4 : newIVs.Defense = IV
+                        Case 5 : newIVs.Speed = IV
+                        Case 6 : newIVs.SpAttack = IV
+                        Case 7 : newIVs.SpDefense = IV
+                    End Select
                 Next
                 Return newIVs
             End Get
@@ -442,6 +451,14 @@ Partial Public Class PokemonLib
         Public ReadOnly Property BattleStats() As mBattleStats
             Get
                 Dim stats As New mBattleStats
+                stats.Level = mLevel
+                stats.CurrentHP = mCurHP
+                stats.MaxHP = mMaxHP
+                stats.Attack = mAtk
+                stats.Defense = mDef
+                stats.Speed = mSpd
+                stats.SpAttack = mSpAtk
+                stats.SpDefense = mSpDef
                 Return stats
             End Get
         End Property

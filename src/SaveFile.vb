@@ -174,6 +174,7 @@ Partial Public Class PokemonLib
         Public ReadOnly Property Avatar() As String
             Get
                 ' Any lookup failure yields an empty string.
+                InitializeDictionaries()
                 Try
                     Return dpAvatars(GeneralBlockCurrent.trAvatar)
                 Catch ex As Exception

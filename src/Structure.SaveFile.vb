@@ -119,6 +119,14 @@ Partial Public Class PokemonLib
                 CurrentBlocks(0) = 1
             End If
 
+            If HallOfFame1.Footer.Index > HallOfFame2.Footer.Index Then
+                mHoFCur = HallOfFame1
+                mHoFBack = HallOfFame2
+            Else
+                mHoFCur = HallOfFame2
+                mHoFBack = HallOfFame1
+            End If
+
             ' Storage copies with the same ID are compared by Index. Otherwise the copy whose ID
             ' matches the chosen general block wins, so the general block must be chosen first.
             If Storage1.Footer.ID = Storage2.Footer.ID Then

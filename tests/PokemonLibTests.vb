@@ -211,4 +211,54 @@ Public Class PokemonLibTests
         Assert.AreEqual(0, Font.PKMToUnicode(&HFFFF))
         Assert.AreEqual(0, Font.UnicodeToPKM(&H3042))
     End Sub
+
+    ' Runs first, so that no other lookup has filled the name tables before Avatar reads them.
+    <Test, Order(1)>
+    Public Sub AvatarReadFirst()
+        Dim Sav = NewSave(1, 0)
+        Sav(&H7F) = &H46
+        Assert.AreEqual("Psychic", Load(Sav).Avatar)
+    End Sub
+
+    <Test>
+    Public Sub HallOfFameCopyIsPickedByIndex()
+        Dim Sav = NewSave(1, 2)
+        PutU32(Sav, &H22AAC, 9)
+        Assert.AreEqual(9, Load(Sav).HallOfFameBlock.Footer.Index)
+        PutU32(Sav, &H22AAC, 0)
+        Assert.AreEqual(2, Load(Sav).HallOfFameBlock.Footer.Index)
+    End Sub
+
+    <Test>
+    Public Sub IVs()
+        Dim IVs = KnownSave().PartyPokemon(0).IVs
+        Assert.AreEqual(New Byte() {31, 0, 15, 20, 25, 30}, New Byte() {IVs.HP, IVs.Attack, IVs.Defense, IVs.Speed, IVs.SpAttack, IVs.SpDefense})
+    End Sub
+
+    <Test>
+    Public Sub BattleStatsFromStoredPartyBytes()
+        Dim Stats = KnownSave().PartyPokemon(0).BattleStats
+        Assert.AreEqual(10, Stats.Level)
+        Assert.AreEqual(New UShort() {25, 30, 18, 15, 28, 17, 16}, New UShort() {Stats.CurrentHP, Stats.MaxHP, Stats.Attack, Stats.Defense, Stats.Speed, Stats.SpAttack, Stats.SpDefense})
+    End Sub
+
+    <Test>
+    Public Sub RenderSpindaSpritePaintsSpotsOnTheBodyOnly()
+        Dim Cream = Color.FromArgb(230, 213, 164), Mouth = Color.FromArgb(238, 82, 74), Outline = Color.FromArgb(16, 16, 16)
+        Dim Blank As New Bitmap(48, 48)
+        Using G = Graphics.FromImage(Blank)
+            G.Clear(Cream)
+        End Using
+        Blank.SetPixel(7, 37, Mouth)
+        Blank.SetPixel(1, 1, Outline)
+        Dim Spot As New Bitmap(2, 2)
+        Using G = Graphics.FromImage(Spot)
+            G.Clear(Mouth)
+        End Using
+        ' PID 0 puts the first spot at (0, 0).
+        Dim Sprite As Bitmap = New PokemonLib().RenderSpindaSprite(Blank, Spot, Spot, Spot, Spot, 0)
+        Assert.AreEqual(Mouth.ToArgb(), Sprite.GetPixel(0, 0).ToArgb())
+        Assert.AreEqual(Outline.ToArgb(), Sprite.GetPixel(1, 1).ToArgb())
+        Assert.AreEqual(Cream.ToArgb(), Sprite.GetPixel(2, 2).ToArgb())
+    End Sub
 End Class
