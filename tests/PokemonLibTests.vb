@@ -97,7 +97,8 @@ Public Class PokemonLibTests
 
     <Test>
     Public Sub PartyPokemonIsDecoded()
-        Dim Pkm = KnownSave().PartyPokemon(0)
+        Dim Party = KnownSave().PartyPokemon
+        Dim Pkm = Party(0)
         Assert.AreEqual(&H12345678UI, Pkm.PID)
         Assert.AreEqual("Pikachu", Pkm.Species.Name)
         Assert.AreEqual("Sparky", Pkm.Nickname)
@@ -115,7 +116,7 @@ Public Class PokemonLibTests
         Assert.AreEqual(6, Pkm.ContestStats.Sheen)
         Assert.IsTrue(Pkm.Markings(0) And Pkm.Markings(2) And Not Pkm.Markings(1))
         ' The slots past the party count stay empty.
-        Assert.AreEqual(0, KnownSave().PartyPokemon(1).Species.ID)
+        Assert.AreEqual(0, Party(1).Species.ID)
     End Sub
 
     <Test>
