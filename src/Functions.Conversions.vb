@@ -39,7 +39,8 @@ Partial Public Class PokemonLib
     Public Shared Function RawDeserialize(ByVal rawData As Byte(), ByVal anyType As Type) As Object
         Dim buffer As IntPtr
         Dim rawsize As Integer = Marshal.SizeOf(anyType)
-        ' Exactly rawData.Length bytes are copied; the SizeOf result above is replaced.
+        ' Data shorter than the structure is padded with zeros, so the marshaller reads only this buffer.
+        If rawData.Length < rawsize Then ReDim Preserve rawData(rawsize - 1)
         rawsize = rawData.Length
         buffer = Marshal.AllocHGlobal(rawsize)
         Marshal.Copy(rawData, 0, buffer, rawsize)

@@ -463,18 +463,13 @@ Partial Public Class PokemonLib
             End Get
         End Property
         Public Sub Export(ByVal FileName As String)
-            ' FileMode.Create replaces any existing file. Every exception is swallowed, so the
-            ' caller cannot tell whether anything was written.
-            Try
-                Using fs As FileStream = New FileStream(FileName, FileMode.Create, FileAccess.Write)
-                    Using bw As BinaryWriter = New BinaryWriter(fs)
-                        ' RawSerialize(Me) is written as is, without EncryptPokemon.
-                        bw.Write(RawSerialize(Me))
-                    End Using
+            ' FileMode.Create replaces any existing file. A file that can't be written throws to the caller.
+            Using fs As FileStream = New FileStream(FileName, FileMode.Create, FileAccess.Write)
+                Using bw As BinaryWriter = New BinaryWriter(fs)
+                    ' RawSerialize(Me) is written as is, without EncryptPokemon.
+                    bw.Write(RawSerialize(Me))
                 End Using
-            Catch ex As Exception
-
-            End Try
+            End Using
         End Sub
     End Structure
 End Class

@@ -147,6 +147,8 @@ Public Class PokemonLibTests
         Dim Back = Save.StorageBlock.RemovePokemon(2, 2)
         Assert.AreEqual("Sparky", Back.Nickname)
         Assert.AreEqual(1000, Back.EXP)
+        ' A box slot holds no party data, so what the 136 bytes don't cover comes back zero.
+        Assert.AreEqual(New Byte(99) {}, PokemonLib.RawSerialize(Back).Skip(136).ToArray())
         Assert.AreEqual(0, Storage.RemovePokemon(2, 2).Species.ID)
         Assert.AreEqual(25, Storage.RemovePokemon(2, 1).Species.ID)
         For i = 1 To 30
@@ -192,6 +194,7 @@ Public Class PokemonLibTests
         Assert.AreEqual(&H12345678UI, BitConverter.ToUInt32(Bytes, 0))
         Assert.AreEqual(25, BitConverter.ToUInt16(Bytes, 8))
         Assert.AreEqual(1000, BitConverter.ToUInt32(Bytes, &H10))
+        Assert.Throws(Of IO.DirectoryNotFoundException)(Sub() KnownSave().PartyPokemon(0).Export(File & ".missing/x.pkm"))
     End Sub
 
     <Test>
