@@ -16,7 +16,7 @@ Partial Public Class PokemonLib
             CharBytes(1) = Byte_Array(i + 1)
             CharValue = BitConverter.ToUInt16(CharBytes, 0)
             If CharValue >= 0 AndAlso CharValue <> 65535 Then
-                Result &= Char.ConvertFromUtf32(CNVRT.PKMToUnicode(CharValue))
+                Result &= Char.ConvertFromUtf32(TextConverter.PKMToUnicode(CharValue))
             End If
             If Byte_Array(i + 0) = 255 And Byte_Array(i + 1) = 255 Then
                 Return Result

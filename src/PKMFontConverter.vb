@@ -20,20 +20,20 @@ Partial Public Class PKMFontConverter
     ''' </summary>
     Public Function UnicodeToPKM(ByVal _Unicode As Int32) As Int32
 
-        Dim REsult As Int32
-        ' TryGetValue leaves REsult at zero when the key is missing, so unmapped codes return 0.
-        mRevPKMFont.TryGetValue(_Unicode, REsult)
-        Return REsult
+        Dim Result As Int32
+        ' TryGetValue leaves Result at zero when the key is missing, so unmapped codes return 0.
+        mRevPKMFont.TryGetValue(_Unicode, Result)
+        Return Result
     End Function
     ''' <summary>
     ''' Converts PokemonCharCode to the Unicode Value
     ''' </summary>
     Public Function PKMToUnicode(ByVal _PKM As Int32) As Int32
 
-        Dim REsult As Int32
+        Dim Result As Int32
         ' An unknown character code likewise returns 0.
-        mPKMFontConverter.TryGetValue(_PKM, REsult)
-        Return REsult
+        mPKMFontConverter.TryGetValue(_PKM, Result)
+        Return Result
     End Function
 
     Public Sub New()

@@ -26,7 +26,7 @@ Partial Public Class PokemonLib
     ''' <summary>
     ''' One text-encoding converter shared by all instances.
     ''' </summary>
-    Private Shared CNVRT As New PKMFontConverter
+    Private Shared TextConverter As New PKMFontConverter
 
 #End Region
 

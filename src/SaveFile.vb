@@ -17,8 +17,8 @@ Partial Public Class PokemonLib
             ' copy, where 0 is the first copy and 1 the second. Any other value leaves both copies
             ' untouched.
             Dim mBlocks As Byte() = Me.GetBlocks
-            Dim ud As mGeneralBlock = Me.GeneralBlock
-            Dim us As mStorageBlock = Me.StorageBlock
+            Dim General As mGeneralBlock = Me.GeneralBlock
+            Dim Storage As mStorageBlock = Me.StorageBlock
             Dim uh As mHallOfFameBlock = Me.HallOfFameBlock
             ' Footers are structures, so they are copied out, changed and assigned back. Changing
             ' one through GeneralBlock would only change a copy.
@@ -26,14 +26,14 @@ Partial Public Class PokemonLib
             Dim fstor As GeneralFooter = Me.StorageBlock.Footer
             Dim fhof As HallOfFameFooter = Me.HallOfFameBlock.Footer
 
-            fgen.Checksum = SaveBlockChecksums(ud)
-            ud.Footer = fgen
+            fgen.Checksum = SaveBlockChecksums(General)
+            General.Footer = fgen
             ' The block is stored back so that later reads of GeneralBlock see the new checksum.
-            mGenCur = ud
+            mGenCur = General
 
-            fstor.Checksum = SaveBlockChecksums(us)
-            us.Footer = fstor
-            mStoCur = us
+            fstor.Checksum = SaveBlockChecksums(Storage)
+            Storage.Footer = fstor
+            mStoCur = Storage
 
             If mBlocks(0) = 0 Then General1 = mGenCur
             If mBlocks(0) = 1 Then General2 = mGenCur
@@ -43,11 +43,11 @@ Partial Public Class PokemonLib
             Dim rsave As Byte() = RawSerialize(Me)
             ' The output is 524288 bytes (&H80000). rsave must be at least that long, or the copy
             ' loop throws.
-            Dim asSFile(524287) As Byte
+            Dim SaveBytes(524287) As Byte
             For s = 0 To 524287
-                asSFile(s) = rsave(s)
+                SaveBytes(s) = rsave(s)
             Next
-            Return asSFile
+            Return SaveBytes
         End Function
         ''' <summary>
         ''' This returns a copy of the Shared block. Field changes on the copy are lost unless

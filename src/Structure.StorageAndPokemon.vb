@@ -268,7 +268,7 @@ Partial Public Class PokemonLib
         Public PID As UInteger
         <MarshalAs(UnmanagedType.ByValArray, sizeconst:=2)> Private Unused1() As Byte
         Private Checksum As UShort
-#Region "MAGIC TEXT (142)"
+#Region "Blocks A and B"
         Private mSpeciesID As UShort
         Private mItem As UShort
         Private mTID As UShort
@@ -295,7 +295,7 @@ Partial Public Class PokemonLib
         <MarshalAs(UnmanagedType.ByValArray, sizeconst:=2)> Private Unused2() As Byte
         Private mPlatEggMet, mPtMet As UShort
 #End Region
-#Region "MAGIC TEXT 258"
+#Region "Blocks C and D"
         <MarshalAs(UnmanagedType.ByValArray, sizeconst:=22)> Private mNickname() As Byte
         Private Unused3 As Byte
         Private mHometown As Byte
@@ -311,6 +311,8 @@ Partial Public Class PokemonLib
         Private mMetLevelEtc As Byte
         Private mEncounter As Byte
         <MarshalAs(UnmanagedType.ByValArray, sizeconst:=2)> Private Unused5() As Byte
+#End Region
+#Region "Party data"
         ''' <summary>
         ''' This is byte offset 136. Box slots hold only the first 136 bytes, so the fields from
         ''' here on are not kept for boxed Pokemon.
@@ -318,8 +320,6 @@ Partial Public Class PokemonLib
         Private mAilment As Byte
         Private UnknownFlags As Byte
         Private Unknown As UShort
-#End Region
-#Region "PARTY INFO (80)"
         Private mLevel As Byte
         Private Capsule As Byte
         Private mCurHP, mMaxHP As UShort
@@ -359,16 +359,16 @@ Partial Public Class PokemonLib
         Public ReadOnly Property Moves() As mMoves()
             Get
                 InitializeDictionaries()
-                Dim mHasMoves(3) As mMoves
-                mHasMoves(0).Name = dPKMMoves.Item(mMove1)
-                mHasMoves(0).CurrentPP = mM1PP
-                mHasMoves(1).Name = dPKMMoves.Item(mMove2)
-                mHasMoves(1).CurrentPP = mM2PP
-                mHasMoves(2).Name = dPKMMoves.Item(mMove3)
-                mHasMoves(2).CurrentPP = mM3PP
-                mHasMoves(3).Name = dPKMMoves.Item(mMove4)
-                mHasMoves(3).CurrentPP = mM4PP
-                Return mHasMoves
+                Dim KnownMoves(3) As mMoves
+                KnownMoves(0).Name = dPKMMoves.Item(mMove1)
+                KnownMoves(0).CurrentPP = mM1PP
+                KnownMoves(1).Name = dPKMMoves.Item(mMove2)
+                KnownMoves(1).CurrentPP = mM2PP
+                KnownMoves(2).Name = dPKMMoves.Item(mMove3)
+                KnownMoves(2).CurrentPP = mM3PP
+                KnownMoves(3).Name = dPKMMoves.Item(mMove4)
+                KnownMoves(3).CurrentPP = mM4PP
+                Return KnownMoves
             End Get
         End Property
         Public ReadOnly Property Level() As Byte
