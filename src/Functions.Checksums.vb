@@ -49,15 +49,10 @@ Partial Public Class PokemonLib
     ''' + 0x0002 = 0x10001, which gives 0x0001. The input needs at least 136 bytes.
     ''' </summary>
     Public Shared Function Calculate_Checksum(ByVal PKM As Byte()) As UInt16
-        Dim bitAr(PKM.Length - 1)
-        For x As Integer = 0 To bitAr.Length - 1
-            bitAr(x) = PKM(x)
-        Next
-
         Dim NewCheckSum As UInt32 = 0
 
         For x As Integer = 8 To 134 Step 2
-            NewCheckSum += bitAr(x) + (bitAr(x + 1) * 256)
+            NewCheckSum += PKM(x) + (PKM(x + 1) * 256)
         Next
 
         Return CUShort(NewCheckSum And &HFFFFUI)

@@ -50,27 +50,21 @@ Partial Public Class PokemonLib
         Dim Black As Color = Color.FromArgb(255, 0, 0, 0)
         Dim DarkBrown As Color = Color.FromArgb(255, 115, 82, 65)
         Dim Brown As Color = Color.FromArgb(255, 123, 65, 49)
-        Dim Red As Color = Color.FromArgb(255, 238, 82, 74)
         Dim Cream As Color = Color.FromArgb(255, 230, 213, 164)
         Dim Yellow As Color = Color.FromArgb(255, 205, 164, 115)
         Dim Pink As Color = Color.FromArgb(255, 230, 98, 115)
-        Dim Bubble As Color = Color.FromArgb(255, 176, 64, 40)
-        Dim Green As Color = Color.FromArgb(255, 162, 203, 16)
-        Dim Glare As Color = Color.FromArgb(255, 123, 156, 0)
 
         ' Mouth and nose colours are sampled from fixed pixels, so painted spots follow whatever
         ' palette BlankSprite uses.
         Dim MouthColor As Color = BlankSprite.GetPixel(7, 37)
         Dim NoseColor As Color = BlankSprite.GetPixel(30, 45)
 
-        ' The round trip through a string gives back the same value.
-        Dim SpotLocations As Integer(,) = GetPKMSpindaSpots(CType(PID.ToString, UInt32))
+        Dim SpotLocations As Integer(,) = GetPKMSpindaSpots(PID)
 
         'Render Backsprite for Spot 1
-        Dim Imge As Bitmap = BlankSprite
-        ' Imge is the same Bitmap as BlankSprite, not a copy. The caller's bitmap is changed and
-        ' returned, and later spots read pixels already painted by earlier ones. BlankSprite must
-        ' cover every spot start plus the spot size; spot 2 can start at x = 39.
+        ' The caller's bitmap itself is painted and returned, not a copy, so later spots read
+        ' pixels already painted by earlier ones. BlankSprite must cover every spot start plus
+        ' the spot size; spot 2 can start at x = 39.
         For i As Integer = 0 To Spot1.Width - 1
             For a As Integer = 0 To Spot1.Height - 1
                 Select Case BlankSprite.GetPixel(i + SpotLocations(0, 0), a + SpotLocations(0, 1))
@@ -81,11 +75,11 @@ Partial Public Class PokemonLib
                     Case MouthColor
                     Case Cream
                         If Spot1.GetPixel(i, a) = MouthColor Then
-                            Imge.SetPixel(i + SpotLocations(0, 0), a + SpotLocations(0, 1), MouthColor)
+                            BlankSprite.SetPixel(i + SpotLocations(0, 0), a + SpotLocations(0, 1), MouthColor)
                         End If
                     Case Yellow
                         If Spot1.GetPixel(i, a) = MouthColor Then
-                            Imge.SetPixel(i + SpotLocations(0, 0), a + SpotLocations(0, 1), NoseColor)
+                            BlankSprite.SetPixel(i + SpotLocations(0, 0), a + SpotLocations(0, 1), NoseColor)
                         End If
                     Case Pink
                 End Select
@@ -103,11 +97,11 @@ Partial Public Class PokemonLib
                     Case MouthColor
                     Case Cream
                         If Spot2.GetPixel(i, a) = MouthColor Then
-                            Imge.SetPixel(i + SpotLocations(1, 0), a + SpotLocations(1, 1), MouthColor)
+                            BlankSprite.SetPixel(i + SpotLocations(1, 0), a + SpotLocations(1, 1), MouthColor)
                         End If
                     Case Yellow
                         If Spot2.GetPixel(i, a) = MouthColor Then
-                            Imge.SetPixel(i + SpotLocations(1, 0), a + SpotLocations(1, 1), NoseColor)
+                            BlankSprite.SetPixel(i + SpotLocations(1, 0), a + SpotLocations(1, 1), NoseColor)
                         End If
                     Case Pink
                 End Select
@@ -129,7 +123,7 @@ Partial Public Class PokemonLib
                             If a + SpotLocations(2, 1) = 40 And i + SpotLocations(2, 0) <= 17 Then
                                 'wala ka nang gawin
                             ElseIf Spot3.GetPixel(i, a) = MouthColor Then
-                                Imge.SetPixel(i + SpotLocations(2, 0), a + SpotLocations(2, 1), MouthColor)
+                                BlankSprite.SetPixel(i + SpotLocations(2, 0), a + SpotLocations(2, 1), MouthColor)
                             End If
                         End If
 
@@ -138,7 +132,7 @@ Partial Public Class PokemonLib
                             If a + SpotLocations(2, 1) = 40 And i + SpotLocations(2, 0) <= 17 Then
                                 'wala ka nang gawin
                             ElseIf Spot3.GetPixel(i, a) = MouthColor Then
-                                Imge.SetPixel(i + SpotLocations(2, 0), a + SpotLocations(2, 1), NoseColor)
+                                BlankSprite.SetPixel(i + SpotLocations(2, 0), a + SpotLocations(2, 1), NoseColor)
                             End If
                         End If
 
@@ -161,7 +155,7 @@ Partial Public Class PokemonLib
                             If a + SpotLocations(3, 1) = 40 And i + SpotLocations(3, 0) <= 17 Then
                                 'wala ka nang gawin
                             ElseIf Spot4.GetPixel(i, a) = MouthColor Then
-                                Imge.SetPixel(i + SpotLocations(3, 0), a + SpotLocations(3, 1), MouthColor)
+                                BlankSprite.SetPixel(i + SpotLocations(3, 0), a + SpotLocations(3, 1), MouthColor)
                             End If
                         End If
 
@@ -170,7 +164,7 @@ Partial Public Class PokemonLib
                             If a + SpotLocations(3, 1) = 40 And i + SpotLocations(3, 0) <= 17 Then
                                 'wala ka nang gawin
                             ElseIf Spot4.GetPixel(i, a) = MouthColor Then
-                                Imge.SetPixel(i + SpotLocations(3, 0), a + SpotLocations(3, 1), NoseColor)
+                                BlankSprite.SetPixel(i + SpotLocations(3, 0), a + SpotLocations(3, 1), NoseColor)
                             End If
                         End If
                     Case Pink
@@ -178,19 +172,7 @@ Partial Public Class PokemonLib
             Next
         Next
 
-        Outline = Nothing
-        Black = Nothing
-        DarkBrown = Nothing
-        Brown = Nothing
-        Red = Nothing
-        Cream = Nothing
-        Yellow = Nothing
-        Pink = Nothing
-        Bubble = Nothing
-        MouthColor = Nothing
-        NoseColor = Nothing
-
-        Return Imge
+        Return BlankSprite
     End Function
 #End Region
 

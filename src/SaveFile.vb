@@ -19,12 +19,10 @@ Partial Public Class PokemonLib
             Dim mBlocks As Byte() = Me.GetBlocks
             Dim General As mGeneralBlock = Me.GeneralBlock
             Dim Storage As mStorageBlock = Me.StorageBlock
-            Dim uh As mHallOfFameBlock = Me.HallOfFameBlock
             ' Footers are structures, so they are copied out, changed and assigned back. Changing
             ' one through GeneralBlock would only change a copy.
             Dim fgen As GeneralFooter = Me.GeneralBlock.Footer
             Dim fstor As GeneralFooter = Me.StorageBlock.Footer
-            Dim fhof As HallOfFameFooter = Me.HallOfFameBlock.Footer
 
             fgen.Checksum = SaveBlockChecksums(General)
             General.Footer = fgen
@@ -123,12 +121,12 @@ Partial Public Class PokemonLib
         End Property
         Public ReadOnly Property TrainerID() As UShort
             Get
-                Return CUShort(GeneralBlockCurrent.trID)
+                Return GeneralBlockCurrent.trID
             End Get
         End Property
         Public ReadOnly Property TrainerSID() As UShort
             Get
-                Return CUShort(GeneralBlockCurrent.trSID)
+                Return GeneralBlockCurrent.trSID
             End Get
         End Property
         Public ReadOnly Property Money() As UInteger
@@ -154,7 +152,7 @@ Partial Public Class PokemonLib
                     ' stay at their defaults.
                     For Count = 0 To .numPtPKM - 1
                         Dim pkm(235) As Byte
-                        Array.Copy(.ptPKM, (CInt(PartylstIndex)), pkm, 0, 236)
+                        Array.Copy(.ptPKM, PartylstIndex, pkm, 0, 236)
                         pkm = UnShuffleBytes(Decrypt_Data(pkm))
                         ' Party(0).GetType works before Party(0) is set, because Pokemon is a
                         ' structure.
@@ -185,7 +183,7 @@ Partial Public Class PokemonLib
         Public ReadOnly Property StarterPokemon() As String
             Get
                 InitializeDictionaries()
-                Return dPKMSpecies(CInt(GeneralBlockCurrent.trStarter))
+                Return dPKMSpecies(GeneralBlockCurrent.trStarter)
             End Get
         End Property
 
@@ -227,7 +225,6 @@ Partial Public Class PokemonLib
                 Dim SigPixel As BitArray
                 Dim currentByte As Integer = 0
                 Dim currentBit As Integer = 0
-                Dim currentRow As Integer = 0
                 For yy = 0 To 7
                     For currentIndex = (0 + (yy * 192)) To (191 + (yy * 192))
                         Dim mdata(0) As Byte
@@ -245,12 +242,10 @@ Partial Public Class PokemonLib
                         ' y is updated after drawing, so byte k of a band lands on row k Mod 8.
                         y = currentBit Mod 8
                         If (currentBit Mod 8 = 0) Then currentByte += 1
-                        If (currentBit Mod 192 = 0) Then currentRow += 1
                     Next
                     ' These are reset per band so that each band starts at tile 0, row 0.
                     currentBit = 0
                     currentByte = 0
-                    currentRow = 0
                     y = 0
                 Next
                 Return Bmp

@@ -431,7 +431,6 @@ Partial Public Class PokemonLib
         End Property
         Public ReadOnly Property IVs() As mIVs
             Get
-                Dim IVBits As New BitArray(BitConverter.GetBytes(mIVsAndEtc))
                 Dim newIVs As New mIVs
                 For i = 2 To 7
                     ' IV number i - 2 is bits 5 * (i - 2) to 5 * (i - 2) + 4, HP first.
