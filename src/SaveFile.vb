@@ -16,7 +16,7 @@ Partial Public Class PokemonLib
             ' GetBlocks(0) picks the current general copy and GetBlocks(1) the current storage
             ' copy, where 0 is the first copy and 1 the second. Any other value leaves both copies
             ' untouched.
-            Dim mBlocks As Byte() = Me.GetBlocks
+            Dim CurrentBlocks As Byte() = Me.GetBlocks
             Dim General As mGeneralBlock = Me.GeneralBlock
             Dim Storage As mStorageBlock = Me.StorageBlock
             ' Footers are structures, so they are copied out, changed and assigned back. Changing
@@ -33,10 +33,10 @@ Partial Public Class PokemonLib
             Storage.Footer = fstor
             mStoCur = Storage
 
-            If mBlocks(0) = 0 Then General1 = mGenCur
-            If mBlocks(0) = 1 Then General2 = mGenCur
-            If mBlocks(1) = 0 Then Storage1 = mStoCur
-            If mBlocks(1) = 1 Then Storage2 = mStoCur
+            If CurrentBlocks(0) = 0 Then General1 = mGenCur
+            If CurrentBlocks(0) = 1 Then General2 = mGenCur
+            If CurrentBlocks(1) = 0 Then Storage1 = mStoCur
+            If CurrentBlocks(1) = 1 Then Storage2 = mStoCur
 
             Dim rsave As Byte() = RawSerialize(Me)
             ' The output is 524288 bytes (&H80000). rsave must be at least that long, or the copy
