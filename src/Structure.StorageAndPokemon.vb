@@ -191,11 +191,11 @@ Partial Public Class PokemonLib
         Public BaseEggSteps As UShort
         Public BaseTameness As UShort
         ''' <summary>
-        ''' 0=Medium-Slow
-        ''' 1=Medium-Fast
-        ''' 2=Fast
-        ''' 3=Slow
-        ''' 4=Erratic
+        ''' 0=Erratic
+        ''' 1=Fast
+        ''' 2=Medium-Fast
+        ''' 3=Medium-Slow
+        ''' 4=Slow
         ''' 5=Fluctuating
         ''' </summary>
         Public GrowthGroup As UShort
@@ -233,7 +233,7 @@ Partial Public Class PokemonLib
                 .BaseEggSteps = SpeciesData(17)
                 .BaseTameness = SpeciesData(18)
                 ' The table's growth code is remapped to the order listed on GrowthGroup; for
-                ' example, code 0 becomes 2 (Fast). Codes outside 0-5 leave GrowthGroup at 0.
+                ' example, code 0 becomes 2 (Medium-Fast). Codes outside 0-5 leave GrowthGroup at 0.
                 Select Case SpeciesData(19)
                     Case 0
                         .GrowthGroup = 2
@@ -334,21 +334,21 @@ Partial Public Class PokemonLib
         End Property
         Public ReadOnly Property Trainer() As mTrainer
             Get
-                ' Bit 7 of mMetLevelEtc gives the trainer gender; for example, &H85 yields 1.
+                ' Bit 7 of mMetLevelEtc gives the trainer gender; for example, &H85 yields Female.
                 Dim Gender As New BitArray(BitConverter.GetBytes(CShort(mMetLevelEtc)))
-                Dim GenderValue As Byte = 0
-                If Gender(7) = True Then GenderValue = &H1
+                Dim GenderValue As Byte = Genders.Male
+                If Gender(7) = True Then GenderValue = Genders.Female
                 Return New mTrainer(mOTName, New mGender(GenderValue), mTID, mSID)
             End Get
         End Property
         Public ReadOnly Property Gender() As mGender
             Get
-                ' Bit 1 of mFormes wins over bit 2. For example, mFormes = 4 gives mGender(2) and
-                ' mFormes = 6 gives mGender(1).
+                ' Bit 1 of mFormes wins over bit 2. For example, mFormes = 4 gives Genderless and
+                ' mFormes = 6 gives Female.
                 Dim _gen As New BitArray(BitConverter.GetBytes(mFormes))
-                If _gen(1) = True Then Return New mGender(1)
-                If _gen(2) = True Then Return New mGender(2)
-                Return New mGender(0)
+                If _gen(1) = True Then Return New mGender(Genders.Female)
+                If _gen(2) = True Then Return New mGender(Genders.Genderless)
+                Return New mGender(Genders.Male)
             End Get
         End Property
         Public ReadOnly Property Species() As mSpecies
